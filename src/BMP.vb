@@ -227,7 +227,7 @@ Module BMP
 
             If sig = "BM" Then
                 output = output & "Windows Bitmap" & vbCrLf & vbCrLf
-                output = output & BMPView2(FilePath, 14)
+                output = output & BMPView2(FilePath, (14 + offset))
             ElseIf sig = "BA" Then
                 output = output & "OS/2 Bitmap Array" & vbCrLf & vbCrLf
                 Try
@@ -265,8 +265,7 @@ Module BMP
             ' The +2 skips the next header's 2-byte type, which leaves the stream where the loop
             ' body expects it, the same as on entry from GetBMPSignature.
             reader1.BaseStream.Position = Os2BmpArrayHeader.OffsetToNext + 2
-            ' Kept so that a color icon entry gets its palette offset relative to its own array
-            ' header.
+            ' Kept so that each entry gets its palette offset relative to its own array header.
             offset = Os2BmpArrayHeader.OffsetToNext
 
         Loop Until Os2BmpArrayHeader.OffsetToNext = 0
