@@ -426,7 +426,7 @@ Module BMP
                     Os2_2xBitmapHeader.Size1 = reader1.ReadUInt32
                     Os2_2xBitmapHeader.Size2 = reader1.ReadUInt32
                     Os2_2xBitmapHeader.ColorEncoding = reader1.ReadUInt32
-                    Os2_2xBitmapHeader.Identifier = reader1.ReadUInt16
+                    Os2_2xBitmapHeader.Identifier = reader1.ReadUInt32
                     BMPtype = 4
                 Case Else
                     err_message = "Invalid Header Size! (" & BitmapInfoHeader.HeaderSize.ToString & ")"
