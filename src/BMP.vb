@@ -429,7 +429,7 @@ Module BMP
                     Os2_2xBitmapHeader.Identifier = reader1.ReadUInt32
                     BMPtype = 4
                 Case Else
-                    err_message = "Invalid Header Size! (" & BitmapInfoHeader.HeaderSize.ToString & ")"
+                    err_message = "Invalid Header Size! (" & raw_header_size.ToString & ")"
                     isError = True
                     Return err_message
             End Select
