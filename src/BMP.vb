@@ -321,6 +321,12 @@ Module BMP
         ' 6 below for 12-byte headers, which use RGBTRIPLE.
         Dim RGBSize As Integer = 8
 
+        ' Each header read starts cleared, so no field or error of an earlier file or image shows
+        ' in this listing.
+        isError = False
+        BitmapInfoHeader = New BITMAP_INFOHEADER
+        Os2_2xBitmapHeader = New Os22xBitmapHeader
+
         Try
 
             ' The caller has already consumed the 2-byte type. Both kinds of file header then hold
