@@ -207,7 +207,8 @@ Module BMP
     ''' </summary>
     Public Function ArrayView(ByVal FilePath As String) As String
 
-        Dim offset As Integer = 0
+        ' Where this array header starts: the stream is just past its 2-byte type.
+        Dim offset As Integer = reader1.BaseStream.Position - 2
         Dim output As String = ""
 
         Do
@@ -236,9 +237,11 @@ Module BMP
                     ' the process.
                     System.Runtime.CompilerServices.RuntimeHelpers.EnsureSufficientExecutionStack()
                     ' The nested walk starts right after the nested "BA" type. It shares reader1
-                    ' and the module-level Os2BmpArrayHeader, so on return that header holds the
-                    ' values last read by the nested walk.
+                    ' and the module-level Os2BmpArrayHeader, so this header is put back after it
+                    ' and the walk goes on from its own link.
+                    Dim outerHeader As _Os2BmpArrayHeader = Os2BmpArrayHeader
                     output = output & ArrayView(FilePath)                            'Recurse!!
+                    Os2BmpArrayHeader = outerHeader
                 Catch ex As InsufficientExecutionStackException
                     output = output & "no Bitmap!"
                 End Try
@@ -649,9 +652,9 @@ Module BMP
             ' Palette start = file header (14) + bitmap header + where this bitmap's file header
             ' starts. A 40-byte header at file start gives 54 (&H36).
             ColorOffset = Convert.ToInt32(14 + BitmapInfoHeader.HeaderSize) + offset
-            ' Compression 3 puts three 4-byte color masks before the palette, which moves it by
-            ' 12.
-            If BitmapInfoHeader.Compression = 3 Then
+            ' Compression 3 puts three 4-byte color masks after a 40-byte header, which moves the
+            ' palette by 12. V4 and V5 headers hold the masks themselves.
+            If BitmapInfoHeader.Compression = 3 And BitmapInfoHeader.HeaderSize = 40 Then
                 ColorOffset = ColorOffset + 12
             End If
         ElseIf isOS2 = 1 Then           'ColorIcon
@@ -681,10 +684,11 @@ Module BMP
             ' not matter.
             reader1.BaseStream.Position = ColorOffset
             ExColors = ColorCount
-            If isOS2 = 0 Then
-                ' A nonzero colors-used field overrides the count implied by the bit depth.
+            ' A nonzero colors-used field overrides the count implied by the bit depth. It is
+            ' taken from the header layout that was read, whatever the file type.
+            If BMPtype <> 4 Then
                 If BitmapInfoHeader.ClrUsed > 0 Then ExColors = BitmapInfoHeader.ClrUsed
-            ElseIf isOS2 = 1 Then
+            Else
                 If Os2_2xBitmapHeader.ColorsUsed > 0 Then ExColors = Os2_2xBitmapHeader.ColorsUsed
             End If
 
@@ -735,7 +739,9 @@ Module BMP
 
     Public Function GetBMPSignature(filePath As String) As String
         ' FileShare.Read lets other programs keep reading the file. File.Open throws if the file
-        ' cannot be opened, and nothing here catches it.
+        ' cannot be opened, and nothing here catches it. The previous file's reader, and its stream
+        ' with it, is closed first.
+        If BinaryReader IsNot Nothing Then BinaryReader.Close()
         BinaryReader = New IO.BinaryReader(System.IO.File.Open(filePath, IO.FileMode.Open, IO.FileAccess.Read, IO.FileShare.Read))
         reader1 = BinaryReader
 

@@ -116,11 +116,14 @@ Public Class BMPTests
 
     <Fact>
     Public Sub Os2HeaderListsItsFieldsAndPalette()
-        Dim header As Byte() = Bytes(Le(4, 64, 5, 6), Le(2, 1, 4), Le(4, 0, 0, 0, 0, 0, 0), Le(2, 0, 0, 0, 0), Le(4, 0, 0, 0, &H12345678))
-        Dim listing As String = View("os2.bmp", Bm(142, header, Palette(16, 50, 4), Zeros(32)))
+        Dim header = Function(bits As Integer, used As Integer) Bytes(Le(4, 64, 5, 6), Le(2, 1, bits), Le(4, 0, 0, 0, 0, used, 0), Le(2, 0, 0, 0, 0), Le(4, 0, 0, 0, &H12345678))
+        Dim listing As String = View("os2.bmp", Bm(142, header(4, 0), Palette(16, 50, 4), Zeros(32)))
         Assert.Contains("Header Size      : 64 (OS22XBITMAPHEADER)" & vbCrLf & "Bitmap Size      : 5 x 6", listing)
         Assert.Contains("Identifier       : 305419896" & vbCrLf & vbCrLf & "Color Offset     : 78 (&H4E)" & vbCrLf & " 50   50   50" & vbCrLf, listing)
         Assert.EndsWith(" 65   80   95" & vbCrLf, listing)
+        ' A 256-color header with Colors Used 2 lists only those 2 entries.
+        Dim os2Used As String = View("os2used.bmp", Bm(86, header(8, 2), Palette(2, 50, 4), Zeros(40)))
+        Assert.EndsWith("Color Offset     : 78 (&H4E)" & vbCrLf & " 50   50   50" & vbCrLf & " 51   52   53" & vbCrLf, os2Used)
     End Sub
 
     <Fact>
@@ -154,6 +157,10 @@ Public Class BMPTests
         Assert.EndsWith("Color Offset     : 176 (&HB0)" & vbCrLf & " 99   99   99" & vbCrLf & "100  101  102" & vbCrLf, listing)
         ' A link back to its own header ends the walk as a link of 0 does.
         Assert.Equal(listing, View("loop.bmp", BitmapArrayHeader(108), entry1, BitmapArrayHeader(108), entry2))
+        ' A nested array at 14 as the first entry, then the outer array's second header at 122.
+        Dim nested As String = View("nested.bmp", BitmapArrayHeader(122), BitmapArrayHeader(0), entry1, BitmapArrayHeader(0), entry2)
+        Assert.Contains("Color Offset     : 82 (&H52)" & vbCrLf & "  1    1    1" & vbCrLf, nested)
+        Assert.EndsWith("Color Offset     : 190 (&HBE)" & vbCrLf & " 99   99   99" & vbCrLf & "100  101  102" & vbCrLf, nested)
 
         Dim withIcon As String = View("ba2.bmp", BitmapArrayHeader(108), entry1, BitmapArrayHeader(0), ColorIcon(0, 100))
         Assert.Contains("  2    3    4" & vbCrLf & "OS/2 Color Icon" & vbCrLf, withIcon)
