@@ -1,13 +1,9 @@
 ''' <summary>
 ''' Keeps one open file's state in module-level fields, so only one file is viewed at a time.
-''' GetBMPSignature must run first, because it opens reader1 and allocates RGB.
+''' GetBMPSignature must run first, because it opens reader and allocates RGB.
 ''' </summary>
 Module BMP
-    Private BinaryReader As IO.BinaryReader
-    ''' <summary>
-    ''' After GetBMPSignature, this and BinaryReader refer to the same reader.
-    ''' </summary>
-    Private reader1 As IO.BinaryReader
+    Private reader As IO.BinaryReader
 
     Dim BitmapFileHeader As BITMAP_FILEHEADER
     Dim BitmapInfoHeader As BITMAP_INFOHEADER
@@ -208,22 +204,22 @@ Module BMP
     Public Function ArrayView(ByVal FilePath As String) As String
 
         ' Where this array header starts: the stream is just past its 2-byte type.
-        Dim offset As Integer = reader1.BaseStream.Position - 2
+        Dim offset As Integer = reader.BaseStream.Position - 2
         Dim output As String = ""
 
         Do
             ' The loop body is entered with the 2-byte "BA" type already read, so the array header
             ' starts two bytes earlier.
-            Dim headerStart As Long = reader1.BaseStream.Position - 2
-            Os2BmpArrayHeader.Size = reader1.ReadUInt32
-            Os2BmpArrayHeader.OffsetToNext = reader1.ReadUInt32
-            Os2BmpArrayHeader.ScreenWidth = reader1.ReadUInt16
-            Os2BmpArrayHeader.ScreenHeight = reader1.ReadUInt16
+            Dim headerStart As Long = reader.BaseStream.Position - 2
+            Os2BmpArrayHeader.Size = reader.ReadUInt32
+            Os2BmpArrayHeader.OffsetToNext = reader.ReadUInt32
+            Os2BmpArrayHeader.ScreenWidth = reader.ReadUInt16
+            Os2BmpArrayHeader.ScreenHeight = reader.ReadUInt16
 
             Dim _type(1) As Byte
             ' Read leaves unfilled bytes at 0 near the end of the file, so a short read matches no
             ' type and is reported as "no Bitmap!".
-            reader1.Read(_type, 0, 2)
+            reader.Read(_type, 0, 2)
             Dim sig As String = System.Text.Encoding.Default.GetString(_type)
 
             If sig = "BM" Then
@@ -236,7 +232,7 @@ Module BMP
                     ' can cause a StackOverflowException, which could not be caught and would end
                     ' the process.
                     System.Runtime.CompilerServices.RuntimeHelpers.EnsureSufficientExecutionStack()
-                    ' The nested walk starts right after the nested "BA" type. It shares reader1
+                    ' The nested walk starts right after the nested "BA" type. It shares reader
                     ' and the module-level Os2BmpArrayHeader, so this header is put back after it
                     ' and the walk goes on from its own link.
                     Dim outerHeader As _Os2BmpArrayHeader = Os2BmpArrayHeader
@@ -267,7 +263,7 @@ Module BMP
 
             ' The +2 skips the next header's 2-byte type, which leaves the stream where the loop
             ' body expects it, the same as on entry from GetBMPSignature.
-            reader1.BaseStream.Position = Os2BmpArrayHeader.OffsetToNext + 2
+            reader.BaseStream.Position = Os2BmpArrayHeader.OffsetToNext + 2
             ' Kept so that each entry gets its palette offset relative to its own array header.
             offset = Os2BmpArrayHeader.OffsetToNext
 
@@ -295,7 +291,7 @@ Module BMP
         If Not isError Then
             ' Skips the 2-byte type of the second header, so GetBMPHeader starts at its file size
             ' field, as in the first call.
-            reader1.BaseStream.Position += 2
+            reader.BaseStream.Position += 2
             ' Offset is 0 here because the accumulated ColorOffset from the first image already
             ' includes the outer offset.
             output = output & vbCrLf & GetBMPHeader(1, 0)
@@ -335,20 +331,20 @@ Module BMP
             ' The caller has already consumed the 2-byte type. Both kinds of file header then hold
             ' 12 bytes before the header size.
             If isOS2 = 0 Then
-                BitmapFileHeader.Size = reader1.ReadUInt32
-                BitmapFileHeader.Reserved = reader1.ReadUInt32
-                BitmapFileHeader.BitsOffset = reader1.ReadUInt32
+                BitmapFileHeader.Size = reader.ReadUInt32
+                BitmapFileHeader.Reserved = reader.ReadUInt32
+                BitmapFileHeader.BitsOffset = reader.ReadUInt32
 
 
-                BitmapInfoHeader.HeaderSize = reader1.ReadUInt32
+                BitmapInfoHeader.HeaderSize = reader.ReadUInt32
                 raw_header_size = BitmapInfoHeader.HeaderSize
             ElseIf isOS2 = 1 Then
-                Os2BmpFileHeader.FileSize = reader1.ReadUInt32
-                Os2BmpFileHeader.XHotSpot = reader1.ReadUInt16
-                Os2BmpFileHeader.YHotSpot = reader1.ReadUInt16
-                Os2BmpFileHeader.BitmapOffset = reader1.ReadUInt32
+                Os2BmpFileHeader.FileSize = reader.ReadUInt32
+                Os2BmpFileHeader.XHotSpot = reader.ReadUInt16
+                Os2BmpFileHeader.YHotSpot = reader.ReadUInt16
+                Os2BmpFileHeader.BitmapOffset = reader.ReadUInt32
 
-                Os2_2xBitmapHeader.HeaderSize = reader1.ReadUInt32
+                Os2_2xBitmapHeader.HeaderSize = reader.ReadUInt32
                 raw_header_size = Os2_2xBitmapHeader.HeaderSize
             End If
 
@@ -358,51 +354,51 @@ Module BMP
             Select Case raw_header_size
                 Case 12
 
-                    BitmapCoreHeader.Width = reader1.ReadUInt16
-                    BitmapCoreHeader.Height = reader1.ReadUInt16
-                    BitmapCoreHeader.Planes = reader1.ReadInt16
-                    BitmapCoreHeader.BitCount = reader1.ReadInt16
+                    BitmapCoreHeader.Width = reader.ReadUInt16
+                    BitmapCoreHeader.Height = reader.ReadUInt16
+                    BitmapCoreHeader.Planes = reader.ReadInt16
+                    BitmapCoreHeader.BitCount = reader.ReadInt16
 
                     BMPtype = 1
                     RGBSize = 6
                 ' V4 and V5 headers extend the 40-byte header, so their extra fields are read on
                 ' in place.
                 Case 40, 108, 124
-                    BitmapInfoHeader.Width = reader1.ReadInt32
-                    BitmapInfoHeader.Height = reader1.ReadInt32
-                    BitmapInfoHeader.Planes = reader1.ReadUInt16
-                    BitmapInfoHeader.BitCount = reader1.ReadUInt16
-                    BitmapInfoHeader.Compression = reader1.ReadUInt32
-                    BitmapInfoHeader.SizeImage = reader1.ReadUInt32
-                    BitmapInfoHeader.PelsPerMeterX = reader1.ReadInt32
-                    BitmapInfoHeader.PelsPerMeterY = reader1.ReadInt32
-                    BitmapInfoHeader.ClrUsed = reader1.ReadUInt32
-                    BitmapInfoHeader.ClrImportant = reader1.ReadUInt32
+                    BitmapInfoHeader.Width = reader.ReadInt32
+                    BitmapInfoHeader.Height = reader.ReadInt32
+                    BitmapInfoHeader.Planes = reader.ReadUInt16
+                    BitmapInfoHeader.BitCount = reader.ReadUInt16
+                    BitmapInfoHeader.Compression = reader.ReadUInt32
+                    BitmapInfoHeader.SizeImage = reader.ReadUInt32
+                    BitmapInfoHeader.PelsPerMeterX = reader.ReadInt32
+                    BitmapInfoHeader.PelsPerMeterY = reader.ReadInt32
+                    BitmapInfoHeader.ClrUsed = reader.ReadUInt32
+                    BitmapInfoHeader.ClrImportant = reader.ReadUInt32
                     BMPtype = 0
 
                     ' 40 + 20 (four masks and CSType) + 36 (endpoints) + 12 (gamma) = 108.
                     If BitmapInfoHeader.HeaderSize = 108 Or BitmapInfoHeader.HeaderSize = 124 Then
                         ' The masks, endpoints and gamma of a V5 header are also kept in
                         ' Bitmap_V4Header, and the display below reads them from there.
-                        Bitmap_V4Header.bV4RedMask = reader1.ReadUInt32
-                        Bitmap_V4Header.bV4GreenMask = reader1.ReadUInt32
-                        Bitmap_V4Header.bV4BlueMask = reader1.ReadUInt32
-                        Bitmap_V4Header.bV4AlphaMask = reader1.ReadUInt32
-                        Bitmap_V4Header.bV4CSType = reader1.ReadUInt32
+                        Bitmap_V4Header.bV4RedMask = reader.ReadUInt32
+                        Bitmap_V4Header.bV4GreenMask = reader.ReadUInt32
+                        Bitmap_V4Header.bV4BlueMask = reader.ReadUInt32
+                        Bitmap_V4Header.bV4AlphaMask = reader.ReadUInt32
+                        Bitmap_V4Header.bV4CSType = reader.ReadUInt32
 
-                        Bitmap_V4Header.bV4RedX = reader1.ReadInt32
-                        Bitmap_V4Header.bV4RedY = reader1.ReadInt32
-                        Bitmap_V4Header.bV4RedZ = reader1.ReadInt32
-                        Bitmap_V4Header.bV4GreenX = reader1.ReadInt32
-                        Bitmap_V4Header.bV4GreenY = reader1.ReadInt32
-                        Bitmap_V4Header.bV4GreenZ = reader1.ReadInt32
-                        Bitmap_V4Header.bV4BlueX = reader1.ReadInt32
-                        Bitmap_V4Header.bV4BlueY = reader1.ReadInt32
-                        Bitmap_V4Header.bV4BlueZ = reader1.ReadInt32
+                        Bitmap_V4Header.bV4RedX = reader.ReadInt32
+                        Bitmap_V4Header.bV4RedY = reader.ReadInt32
+                        Bitmap_V4Header.bV4RedZ = reader.ReadInt32
+                        Bitmap_V4Header.bV4GreenX = reader.ReadInt32
+                        Bitmap_V4Header.bV4GreenY = reader.ReadInt32
+                        Bitmap_V4Header.bV4GreenZ = reader.ReadInt32
+                        Bitmap_V4Header.bV4BlueX = reader.ReadInt32
+                        Bitmap_V4Header.bV4BlueY = reader.ReadInt32
+                        Bitmap_V4Header.bV4BlueZ = reader.ReadInt32
 
-                        Bitmap_V4Header.bV4GammaRed = reader1.ReadUInt32
-                        Bitmap_V4Header.bV4GammaGreen = reader1.ReadUInt32
-                        Bitmap_V4Header.bV4GammaBlue = reader1.ReadUInt32
+                        Bitmap_V4Header.bV4GammaRed = reader.ReadUInt32
+                        Bitmap_V4Header.bV4GammaGreen = reader.ReadUInt32
+                        Bitmap_V4Header.bV4GammaBlue = reader.ReadUInt32
 
                         BMPtype = 2
 
@@ -410,32 +406,32 @@ Module BMP
 
                     ' 108 + 16 bytes of V5 fields = 124.
                     If BitmapInfoHeader.HeaderSize = 124 Then
-                        Bitmap_V5Header.bV5Intent = reader1.ReadUInt32
-                        Bitmap_V5Header.bV5ProfileData = reader1.ReadUInt32
-                        Bitmap_V5Header.bV5ProfileSize = reader1.ReadUInt32
-                        Bitmap_V5Header.bV5Reserved = reader1.ReadUInt32
+                        Bitmap_V5Header.bV5Intent = reader.ReadUInt32
+                        Bitmap_V5Header.bV5ProfileData = reader.ReadUInt32
+                        Bitmap_V5Header.bV5ProfileSize = reader.ReadUInt32
+                        Bitmap_V5Header.bV5Reserved = reader.ReadUInt32
                         BMPtype = 3
                     End If
 
                 Case 64
-                    Os2_2xBitmapHeader.Width = reader1.ReadUInt32
-                    Os2_2xBitmapHeader.Height = reader1.ReadUInt32
-                    Os2_2xBitmapHeader.Planes = reader1.ReadUInt16
-                    Os2_2xBitmapHeader.BitCount = reader1.ReadUInt16
-                    Os2_2xBitmapHeader.Compression = reader1.ReadUInt32
-                    Os2_2xBitmapHeader.ImageDataSize = reader1.ReadUInt32
-                    Os2_2xBitmapHeader.XResolution = reader1.ReadUInt32
-                    Os2_2xBitmapHeader.YResolution = reader1.ReadUInt32
-                    Os2_2xBitmapHeader.ColorsUsed = reader1.ReadUInt32
-                    Os2_2xBitmapHeader.ColorsImportant = reader1.ReadUInt32
-                    Os2_2xBitmapHeader.Units = reader1.ReadUInt16
-                    Os2_2xBitmapHeader.Reserved = reader1.ReadUInt16
-                    Os2_2xBitmapHeader.Recording = reader1.ReadUInt16
-                    Os2_2xBitmapHeader.Rendering = reader1.ReadUInt16
-                    Os2_2xBitmapHeader.Size1 = reader1.ReadUInt32
-                    Os2_2xBitmapHeader.Size2 = reader1.ReadUInt32
-                    Os2_2xBitmapHeader.ColorEncoding = reader1.ReadUInt32
-                    Os2_2xBitmapHeader.Identifier = reader1.ReadUInt32
+                    Os2_2xBitmapHeader.Width = reader.ReadUInt32
+                    Os2_2xBitmapHeader.Height = reader.ReadUInt32
+                    Os2_2xBitmapHeader.Planes = reader.ReadUInt16
+                    Os2_2xBitmapHeader.BitCount = reader.ReadUInt16
+                    Os2_2xBitmapHeader.Compression = reader.ReadUInt32
+                    Os2_2xBitmapHeader.ImageDataSize = reader.ReadUInt32
+                    Os2_2xBitmapHeader.XResolution = reader.ReadUInt32
+                    Os2_2xBitmapHeader.YResolution = reader.ReadUInt32
+                    Os2_2xBitmapHeader.ColorsUsed = reader.ReadUInt32
+                    Os2_2xBitmapHeader.ColorsImportant = reader.ReadUInt32
+                    Os2_2xBitmapHeader.Units = reader.ReadUInt16
+                    Os2_2xBitmapHeader.Reserved = reader.ReadUInt16
+                    Os2_2xBitmapHeader.Recording = reader.ReadUInt16
+                    Os2_2xBitmapHeader.Rendering = reader.ReadUInt16
+                    Os2_2xBitmapHeader.Size1 = reader.ReadUInt32
+                    Os2_2xBitmapHeader.Size2 = reader.ReadUInt32
+                    Os2_2xBitmapHeader.ColorEncoding = reader.ReadUInt32
+                    Os2_2xBitmapHeader.Identifier = reader.ReadUInt32
                     BMPtype = 4
                 Case Else
                     err_message = "Invalid Header Size! (" & raw_header_size.ToString & ")"
@@ -682,7 +678,7 @@ Module BMP
         If ColorCount > 0 Then
             ' This is an absolute seek, so the stream position left by the header read above does
             ' not matter.
-            reader1.BaseStream.Position = ColorOffset
+            reader.BaseStream.Position = ColorOffset
             ExColors = ColorCount
             ' A nonzero colors-used field overrides the count implied by the bit depth. It is
             ' taken from the header layout that was read, whatever the file type.
@@ -701,9 +697,9 @@ Module BMP
                 ' A 12-byte header uses 3-byte palette entries. The others use 4 bytes, and the
                 ' reserved byte is read only to stay aligned with the next entry.
                 If BMPtype = 1 Then
-                    RGBT.rgbtBlue = reader1.ReadByte()
-                    RGBT.rgbtGreen = reader1.ReadByte()
-                    RGBT.rgbtRed = reader1.ReadByte()
+                    RGBT.rgbtBlue = reader.ReadByte()
+                    RGBT.rgbtGreen = reader.ReadByte()
+                    RGBT.rgbtRed = reader.ReadByte()
 
                     ' Right-aligns each byte value in three columns. A byte is at most 255, so the
                     ' Space count is 0 to 2; for example, 7 becomes "  7".
@@ -716,10 +712,10 @@ Module BMP
                     RGB(1, i - 1) = RGBT.rgbtGreen
                     RGB(2, i - 1) = RGBT.rgbtRed
                 Else
-                    RGBQ.rgbBlue = reader1.ReadByte()
-                    RGBQ.rgbGreen = reader1.ReadByte()
-                    RGBQ.rgbRed = reader1.ReadByte()
-                    RGBQ.rgbReserved = reader1.ReadByte()
+                    RGBQ.rgbBlue = reader.ReadByte()
+                    RGBQ.rgbGreen = reader.ReadByte()
+                    RGBQ.rgbRed = reader.ReadByte()
+                    RGBQ.rgbReserved = reader.ReadByte()
 
                     RGBName = Space(3 - Len(RGBQ.rgbBlue.ToString)) & RGBQ.rgbBlue.ToString
                     RGBName = RGBName & "  " & Space(3 - Len(RGBQ.rgbGreen.ToString)) & RGBQ.rgbGreen.ToString
@@ -741,17 +737,16 @@ Module BMP
         ' FileShare.Read lets other programs keep reading the file. File.Open throws if the file
         ' cannot be opened, and nothing here catches it. The previous file's reader, and its stream
         ' with it, is closed first.
-        If BinaryReader IsNot Nothing Then BinaryReader.Close()
-        BinaryReader = New IO.BinaryReader(System.IO.File.Open(filePath, IO.FileMode.Open, IO.FileAccess.Read, IO.FileShare.Read))
-        reader1 = BinaryReader
+        If reader IsNot Nothing Then reader.Close()
+        reader = New IO.BinaryReader(System.IO.File.Open(filePath, IO.FileMode.Open, IO.FileAccess.Read, IO.FileShare.Read))
 
         Dim _type As String
         ' Encoding.Default is the system ANSI code page, and the signatures are plain ASCII
         ' letters, so they compare the same under it. A file shorter than two bytes gives a string
         ' that matches no signature.
-        _type = System.Text.Encoding.Default.GetString(BinaryReader.ReadBytes(2))
+        _type = System.Text.Encoding.Default.GetString(reader.ReadBytes(2))
         ' Leaves the stream just past the 2-byte type, where every view function expects to start.
-        BinaryReader.BaseStream.Position = 2
+        reader.BaseStream.Position = 2
         ' Three rows (blue, green, red) by 257 entries, made fresh for each file.
         ReDim RGB(2, 256)
 
