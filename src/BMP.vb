@@ -224,7 +224,7 @@ Module BMP
 
             If sig = "BM" Then
                 output = output & "Windows Bitmap" & vbCrLf & vbCrLf
-                output = output & BMPView2(FilePath, (14 + offset))
+                output = output & BitmapView(FilePath, (14 + offset))
             ElseIf sig = "BA" Then
                 output = output & "OS/2 Bitmap Array" & vbCrLf & vbCrLf
                 Try
@@ -273,9 +273,9 @@ Module BMP
 
     End Function
 
-    Public Function BMPView2(ByVal FilePath As String, ByVal offset2 As Integer) As String
+    Public Function BitmapView(ByVal FilePath As String, ByVal offset As Integer) As String
         ColorCount = 0
-        Dim output As String = GetBMPHeader(0, offset2)
+        Dim output As String = GetBMPHeader(0, offset)
         Return output
     End Function
 
@@ -283,11 +283,11 @@ Module BMP
     ''' Lists both images of an OS/2 color icon, each with its own file header, bitmap header and
     ''' palette. The second header is read only if the first succeeded.
     ''' </summary>
-    Public Function ColorIconView(ByVal FilePath As String, ByVal offset2 As Integer) As String
+    Public Function ColorIconView(ByVal FilePath As String, ByVal offset As Integer) As String
         ' Must be zero before the first image, because GetBMPHeader uses that to tell the first
         ' header from the second.
         ColorOffset = 0
-        Dim output As String = GetBMPHeader(1, offset2)
+        Dim output As String = GetBMPHeader(1, offset)
         If Not isError Then
             ' Skips the 2-byte type of the second header, so GetBMPHeader starts at its file size
             ' field, as in the first call.
@@ -751,7 +751,7 @@ Module BMP
         ReDim RGB(2, 256)
 
         If _type = "BM" Then
-            Return "Windows Bitmap" & vbCrLf & vbCrLf & BMPView2(filePath, 0)
+            Return "Windows Bitmap" & vbCrLf & vbCrLf & BitmapView(filePath, 0)
         ElseIf _type = "BA" Then
             Return "OS/2 Bitmap Array" & vbCrLf & vbCrLf & ArrayView(filePath)
         ElseIf _type = "CI" Then
