@@ -275,8 +275,7 @@ Module BMP
 
     Public Function BitmapView(ByVal FilePath As String, ByVal offset As Integer) As String
         ColorCount = 0
-        Dim output As String = GetBMPHeader(0, offset)
-        Return output
+        Return GetBMPHeader(0, offset)
     End Function
 
     ''' <summary>
@@ -309,9 +308,8 @@ Module BMP
         Dim output As String
         Dim err_message As String
         Dim header As String
-        Dim header_size As UInt32 = 0
 
-        Dim raw_header_size As UInt32 = 0
+        Dim header_size As UInt32 = 0
 
         Dim RGBName As String
         Dim RGBQ As TagRGBQUAD = New TagRGBQUAD
@@ -337,7 +335,7 @@ Module BMP
 
 
                 BitmapInfoHeader.HeaderSize = reader.ReadUInt32
-                raw_header_size = BitmapInfoHeader.HeaderSize
+                header_size = BitmapInfoHeader.HeaderSize
             ElseIf isOS2 = 1 Then
                 Os2BmpFileHeader.FileSize = reader.ReadUInt32
                 Os2BmpFileHeader.XHotSpot = reader.ReadUInt16
@@ -345,13 +343,13 @@ Module BMP
                 Os2BmpFileHeader.BitmapOffset = reader.ReadUInt32
 
                 Os2_2xBitmapHeader.HeaderSize = reader.ReadUInt32
-                raw_header_size = Os2_2xBitmapHeader.HeaderSize
+                header_size = Os2_2xBitmapHeader.HeaderSize
             End If
 
             ' The stored header size selects the layout: 12 for core or OS/2 1.x, 40, 108 and 124
             ' for Windows, and 64 for OS/2 2.x. Any other size, 56 included, returns an error here
             ' before any output is built.
-            Select Case raw_header_size
+            Select Case header_size
                 Case 12
 
                     BitmapCoreHeader.Width = reader.ReadUInt16
@@ -434,7 +432,7 @@ Module BMP
                     Os2_2xBitmapHeader.Identifier = reader.ReadUInt32
                     BMPtype = 4
                 Case Else
-                    err_message = "Invalid Header Size! (" & raw_header_size.ToString & ")"
+                    err_message = "Invalid Header Size! (" & header_size.ToString & ")"
                     isError = True
                     Return err_message
             End Select
@@ -456,12 +454,6 @@ Module BMP
             output = output & vbCrLf & "Y HotSpot        : " & Os2BmpFileHeader.YHotSpot.ToString & " (&H" & Hex(Os2BmpFileHeader.YHotSpot) & ")"
             output = output & vbCrLf & "Bits Offset      : " & Os2BmpFileHeader.BitmapOffset.ToString & " (&H" & Hex(Os2BmpFileHeader.BitmapOffset) & ")"
             output = output & vbCrLf & "Header Size      : " & Os2_2xBitmapHeader.HeaderSize.ToString
-        End If
-
-        If isOS2 = 0 Then
-            header_size = BitmapInfoHeader.HeaderSize
-        ElseIf isOS2 = 1 Then
-            header_size = Os2_2xBitmapHeader.HeaderSize
         End If
 
         Select Case header_size
@@ -728,8 +720,7 @@ Module BMP
             Next
         End If
 
-        err_message = output
-        Return err_message
+        Return output
 
     End Function
 
