@@ -639,7 +639,7 @@ Module BMP
         If isOS2 = 0 Then
             ' Palette start = file header (14) + bitmap header + where this bitmap's file header
             ' starts. A 40-byte header at file start gives 54 (&H36).
-            ColorOffset = Convert.ToInt32(14 + BitmapInfoHeader.HeaderSize) + offset
+            ColorOffset = 14 + BitmapInfoHeader.HeaderSize + offset
             ' Compression 3 puts three 4-byte color masks after a 40-byte header, which moves the
             ' palette by 12. V4 and V5 headers hold the masks themselves.
             If BitmapInfoHeader.Compression = 3 And BitmapInfoHeader.HeaderSize = 40 Then
@@ -650,13 +650,13 @@ Module BMP
             ' ColorIconView zeroes ColorOffset before the first image, so zero marks the first
             ' header. For the second header it still holds the first image's palette offset.
             If ColorOffset <= 0 Then
-                ColorOffset = Convert.ToInt32(14 + Os2_2xBitmapHeader.HeaderSize) + offset
+                ColorOffset = 14 + Os2_2xBitmapHeader.HeaderSize + offset
             Else
                 ' The second image of a color icon follows the first image's headers and its
                 ' two-entry palette. Example with 12-byte headers at file start: the first palette
                 ' is at 14 + 12 = 26 and its two triples end at 32. The second 14-byte file header
                 ' and 12-byte core header then end at 58, which is 14 + 12 + 26 + 0 + 6.
-                ColorOffset = Convert.ToInt32(14 + Os2_2xBitmapHeader.HeaderSize) + ColorOffset + offset + RGBSize
+                ColorOffset = 14 + Os2_2xBitmapHeader.HeaderSize + ColorOffset + offset + RGBSize
             End If
 
             If Os2_2xBitmapHeader.Compression = 3 Then
