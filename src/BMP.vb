@@ -203,8 +203,6 @@ Module BMP
     ''' </summary>
     Public Function ArrayView(ByVal FilePath As String) As String
 
-        ' Where this array header starts: the stream is just past its 2-byte type.
-        Dim offset As Integer = reader.BaseStream.Position - 2
         Dim output As String = ""
 
         Do
@@ -224,7 +222,7 @@ Module BMP
 
             If sig = "BM" Then
                 output = output & "Windows Bitmap" & vbCrLf & vbCrLf
-                output = output & BitmapView(FilePath, (14 + offset))
+                output = output & BitmapView(FilePath, (14 + headerStart))
             ElseIf sig = "BA" Then
                 output = output & "OS/2 Bitmap Array" & vbCrLf & vbCrLf
                 Try
@@ -243,9 +241,9 @@ Module BMP
                 End Try
             ElseIf sig = "CI" Then
                 output = output & "OS/2 Color Icon" & vbCrLf & vbCrLf
-                ' The color icon's file header starts after the 14-byte array header at offset,
+                ' The color icon's file header starts after the 14-byte array header at headerStart,
                 ' and the palette offset includes that.
-                output = output & ColorIconView(FilePath, (14 + offset)) & vbCrLf
+                output = output & ColorIconView(FilePath, (14 + headerStart)) & vbCrLf
             ElseIf sig = "CP" Then
                 output = output & "OS/2 Color Pointer" & vbCrLf & vbCrLf
             ElseIf sig = "IC" Then
@@ -264,8 +262,6 @@ Module BMP
             ' The +2 skips the next header's 2-byte type, which leaves the stream where the loop
             ' body expects it, the same as on entry from GetBMPSignature.
             reader.BaseStream.Position = Os2BmpArrayHeader.OffsetToNext + 2
-            ' Kept so that each entry gets its palette offset relative to its own array header.
-            offset = Os2BmpArrayHeader.OffsetToNext
 
         Loop Until Os2BmpArrayHeader.OffsetToNext = 0
 
